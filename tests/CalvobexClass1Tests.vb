@@ -12,6 +12,10 @@ Public Class CalvobexClass1Tests
         Return bmp
     End Function
 
+    Private Shared Function Channels(ByVal pic As CalvobexClass1, ByVal x As Integer, ByVal y As Integer) As Byte()
+        Return New Byte() {pic.CalvobexGetRedXY(x, y), pic.CalvobexGetGeenXY(x, y), pic.CalvobexGetBlueXY(x, y)}
+    End Function
+
     <Fact>
     Public Sub LoadGivesTheSize()
         Dim pic As New CalvobexClass1(Picture())
@@ -22,9 +26,9 @@ Public Class CalvobexClass1Tests
     <Fact>
     Public Sub ReadGivesEachChannelOfEachPixel()
         Dim pic As New CalvobexClass1(Picture())
-        Assert.Equal(New Byte() {10, 20, 30}, New Byte() {pic.CalvobexGetRedXY(0, 0), pic.CalvobexGetGeenXY(0, 0), pic.CalvobexGetBlueXY(0, 0)})
-        Assert.Equal(New Byte() {255, 0, 128}, New Byte() {pic.CalvobexGetRedXY(2, 0), pic.CalvobexGetGeenXY(2, 0), pic.CalvobexGetBlueXY(2, 0)})
-        Assert.Equal(New Byte() {64, 32, 16}, New Byte() {pic.CalvobexGetRedXY(2, 1), pic.CalvobexGetGeenXY(2, 1), pic.CalvobexGetBlueXY(2, 1)})
+        Assert.Equal(New Byte() {10, 20, 30}, Channels(pic, 0, 0))
+        Assert.Equal(New Byte() {255, 0, 128}, Channels(pic, 2, 0))
+        Assert.Equal(New Byte() {64, 32, 16}, Channels(pic, 2, 1))
     End Sub
 
     <Fact>
@@ -32,8 +36,8 @@ Public Class CalvobexClass1Tests
         Dim pic As New CalvobexClass1(Picture())
         pic.CalvobexSetPixelXY(1, 0, Color.FromArgb(7, 8, 9))
         pic.CalvobexSetPixelXY(0, 1, 250, 251, 252)
-        Assert.Equal(New Byte() {7, 8, 9}, New Byte() {pic.CalvobexGetRedXY(1, 0), pic.CalvobexGetGeenXY(1, 0), pic.CalvobexGetBlueXY(1, 0)})
-        Assert.Equal(New Byte() {250, 251, 252}, New Byte() {pic.CalvobexGetRedXY(0, 1), pic.CalvobexGetGeenXY(0, 1), pic.CalvobexGetBlueXY(0, 1)})
+        Assert.Equal(New Byte() {7, 8, 9}, Channels(pic, 1, 0))
+        Assert.Equal(New Byte() {250, 251, 252}, Channels(pic, 0, 1))
     End Sub
 
     <Fact>

@@ -21,6 +21,7 @@ Public Class CalvobexClass1
             ' in toMat, toRGBMat and CalvobexBytetoBmp rely on.
             Dim outBmp As Bitmap = inBmp.Clone(newRect, Imaging.PixelFormat.Format24bppRgb)
             SyvaVikInit(outBmp)
+            outBmp.Dispose()
 
         Catch ex As Exception
 
@@ -131,6 +132,7 @@ Public Class CalvobexClass1
 
                 Next
             Next
+            monoBmp.Dispose()
 
         Catch ex As Exception
             MessageBox.Show(ex.Message())
@@ -273,21 +275,25 @@ Public Class CalvobexClass1
             '//        G:   1,  4,  7,
             '//        R:   2,  5,  8,
             Dim buffer(packet - 1) As Byte       'バイト配列を１パケット分用意し、ピクセルデータをコピー
-            For j = 0 To inBmp.Height - 1
-                old = j * bmpData.Stride
+            Try
+                For j = 0 To inBmp.Height - 1
+                    old = j * bmpData.Stride
 
-                For i = 0 To inBmp.Width - 1
-                    buffer(old + i * 3 + indexB) = Me.bMatrix(i, j)
-                    buffer(old + i * 3 + indexG) = Me.gMatrix(i, j)
-                    buffer(old + i * 3 + indexR) = Me.rMatrix(i, j)
+                    For i = 0 To inBmp.Width - 1
+                        buffer(old + i * 3 + indexB) = Me.bMatrix(i, j)
+                        buffer(old + i * 3 + indexG) = Me.gMatrix(i, j)
+                        buffer(old + i * 3 + indexR) = Me.rMatrix(i, j)
+                    Next
                 Next
-            Next
 
-            ' The whole buffer, padding included, is copied back before the unlock, so the edits
-            ' reach the bitmap.
-            System.Runtime.InteropServices.Marshal.Copy(buffer, 0, head, size)
+                ' The whole buffer, padding included, is copied back before the unlock, so the edits
+                ' reach the bitmap.
+                System.Runtime.InteropServices.Marshal.Copy(buffer, 0, head, size)
 
-            inBmp.UnlockBits(bmpData)                               '同時アクセスを防ぐためロックを解除する
+            Finally
+                ' Runs even when the grids are missing or smaller than inBmp, so inBmp is not left locked.
+                inBmp.UnlockBits(bmpData)                               '同時アクセスを防ぐためロックを解除する
+            End Try
 
 
         Catch ex As Exception
@@ -318,6 +324,8 @@ Public Class CalvobexClass1
             ia.SetColorMatrix(mtx)
             ' ImageAttributesを使用して描画する
             g.DrawImage(inBmp, rc, 0, 0, inBmp.Width, inBmp.Height, GraphicsUnit.Pixel, ia)
+            ia.Dispose()
+            g.Dispose()
 
         Catch ex As Exception
             MessageBox.Show(ex.Message())
@@ -425,7 +433,7 @@ Public Class CalvobexClass1
 
     Public Function CalvobexGetRedXY(ByVal x As Integer, ByVal y As Integer) As Byte
 
-        If (Me.rMatrix Is Nothing) OrElse (y >= Me.rMatrix.GetLength(1)) OrElse (x >= Me.rMatrix.GetLength(0)) Then
+        If (Me.rMatrix Is Nothing) OrElse (x < 0) OrElse (y < 0) OrElse (y >= Me.rMatrix.GetLength(1)) OrElse (x >= Me.rMatrix.GetLength(0)) Then
             Return 0
         Else
             Return Me.rMatrix(x, y)
@@ -434,7 +442,7 @@ Public Class CalvobexClass1
 
     Public Function CalvobexGetGeenXY(ByVal x As Integer, ByVal y As Integer) As Byte
 
-        If (Me.gMatrix Is Nothing) OrElse (y >= Me.gMatrix.GetLength(1)) OrElse (x >= Me.gMatrix.GetLength(0)) Then
+        If (Me.gMatrix Is Nothing) OrElse (x < 0) OrElse (y < 0) OrElse (y >= Me.gMatrix.GetLength(1)) OrElse (x >= Me.gMatrix.GetLength(0)) Then
             Return 0
         Else
             Return Me.gMatrix(x, y)
@@ -443,7 +451,7 @@ Public Class CalvobexClass1
 
     Public Function CalvobexGetBlueXY(ByVal x As Integer, ByVal y As Integer) As Byte
 
-        If (Me.bMatrix Is Nothing) OrElse (y >= Me.bMatrix.GetLength(1)) OrElse (x >= Me.bMatrix.GetLength(0)) Then
+        If (Me.bMatrix Is Nothing) OrElse (x < 0) OrElse (y < 0) OrElse (y >= Me.bMatrix.GetLength(1)) OrElse (x >= Me.bMatrix.GetLength(0)) Then
             Return 0
         Else
             Return Me.bMatrix(x, y)
@@ -453,7 +461,7 @@ Public Class CalvobexClass1
     Private Function CalvobexGetPixelXY(ByVal x As Integer, ByVal y As Integer) As Color
 
         ' Only bMatrix is checked; toRGB allocates all three grids with the same size.
-        If (Me.bMatrix Is Nothing) OrElse (y >= Me.bMatrix.GetLength(1)) OrElse (x >= Me.bMatrix.GetLength(0)) Then
+        If (Me.bMatrix Is Nothing) OrElse (x < 0) OrElse (y < 0) OrElse (y >= Me.bMatrix.GetLength(1)) OrElse (x >= Me.bMatrix.GetLength(0)) Then
             Return Color.Black
         Else
             Return Color.FromArgb(Me.rMatrix(x, y), Me.gMatrix(x, y), Me.bMatrix(x, y))
@@ -463,7 +471,7 @@ Public Class CalvobexClass1
 
     Private Sub CalvobexSetRedXY(ByVal x As Integer, ByVal y As Integer, ByVal value As Byte)
 
-        If (Me.rMatrix Is Nothing) OrElse (y >= Me.rMatrix.GetLength(1)) OrElse (x >= Me.rMatrix.GetLength(0)) Then
+        If (Me.rMatrix Is Nothing) OrElse (x < 0) OrElse (y < 0) OrElse (y >= Me.rMatrix.GetLength(1)) OrElse (x >= Me.rMatrix.GetLength(0)) Then
             Return
         Else
             Me.rMatrix(x, y) = value
@@ -472,7 +480,7 @@ Public Class CalvobexClass1
     End Sub
     Private Sub CalvobexSetGeenXY(ByVal x As Integer, ByVal y As Integer, ByVal value As Byte)
 
-        If (Me.gMatrix Is Nothing) OrElse (y >= Me.gMatrix.GetLength(1)) OrElse (x >= Me.gMatrix.GetLength(0)) Then
+        If (Me.gMatrix Is Nothing) OrElse (x < 0) OrElse (y < 0) OrElse (y >= Me.gMatrix.GetLength(1)) OrElse (x >= Me.gMatrix.GetLength(0)) Then
             Return
         Else
             Me.gMatrix(x, y) = value
@@ -482,7 +490,7 @@ Public Class CalvobexClass1
 
     Private Sub CalvobexSetBlueXY(ByVal x As Integer, ByVal y As Integer, ByVal value As Byte)
 
-        If (Me.bMatrix Is Nothing) OrElse (y >= Me.bMatrix.GetLength(1)) OrElse (x >= Me.bMatrix.GetLength(0)) Then
+        If (Me.bMatrix Is Nothing) OrElse (x < 0) OrElse (y < 0) OrElse (y >= Me.bMatrix.GetLength(1)) OrElse (x >= Me.bMatrix.GetLength(0)) Then
             Return
         Else
             Me.bMatrix(x, y) = value
@@ -492,7 +500,7 @@ Public Class CalvobexClass1
 
     Public Sub CalvobexSetPixelXY(ByVal x As Integer, ByVal y As Integer, ByVal c As Color)
 
-        If (Me.bMatrix Is Nothing) OrElse (y >= Me.bMatrix.GetLength(1)) OrElse (x >= Me.bMatrix.GetLength(0)) Then
+        If (Me.bMatrix Is Nothing) OrElse (x < 0) OrElse (y < 0) OrElse (y >= Me.bMatrix.GetLength(1)) OrElse (x >= Me.bMatrix.GetLength(0)) Then
             Return
         Else
             Me.rMatrix(x, y) = c.R
@@ -503,7 +511,7 @@ Public Class CalvobexClass1
     End Sub
     Public Sub CalvobexSetPixelXY(ByVal x As Integer, ByVal y As Integer, ByVal r As Byte, ByVal g As Byte, ByVal b As Byte)
 
-        If (Me.bMatrix Is Nothing) OrElse (y >= Me.bMatrix.GetLength(1)) OrElse (x >= Me.bMatrix.GetLength(0)) Then
+        If (Me.bMatrix Is Nothing) OrElse (x < 0) OrElse (y < 0) OrElse (y >= Me.bMatrix.GetLength(1)) OrElse (x >= Me.bMatrix.GetLength(0)) Then
             Return
         Else
             Me.rMatrix(x, y) = r

@@ -82,7 +82,6 @@ Public Class CalvobexClass1
         Dim format_ As System.Drawing.Imaging.PixelFormat
         Dim i As Integer
         Dim j As Integer
-        Dim k As Integer
 
         Try
             format_ = Imaging.PixelFormat.Format24bppRgb   '３バイトフォーマット指定
@@ -90,16 +89,11 @@ Public Class CalvobexClass1
             Dim monoBmp As Bitmap = New Bitmap(inBmp.Width, inBmp.Height, Imaging.PixelFormat.Format24bppRgb)
             mono(inBmp, monoBmp)                      '白黒化
 
-            Const indexB As Integer = 0  'B016、インデックス値は reference document を見ること
-            Const indexG As Integer = 1  'G0116
-            Const indexR As Integer = 2  'R0116
-
             '*****バイトイメージとしてビットマップにアクセスする
             Dim bmpData As System.Drawing.Imaging.BitmapData
             Dim head As IntPtr
             Dim size As Integer
             Dim packet As Integer
-            Dim startIndex As Integer
             Dim old As Integer
 
             Dim newRect As New Rectangle(0, 0, monoBmp.Width, monoBmp.Height)          'ロックする領域を指定する
@@ -142,7 +136,6 @@ Public Class CalvobexClass1
     Private Sub toRGBMat(ByVal inBmp As System.Drawing.Bitmap, ByVal rMat(,) As Byte, ByVal gMat(,) As Byte, ByVal bMat(,) As Byte)
         Dim i As Integer
         Dim j As Integer
-        Dim k As Integer
 
         Try
 
@@ -155,7 +148,6 @@ Public Class CalvobexClass1
             Dim head As IntPtr
             Dim size As Integer
             Dim packet As Integer
-            Dim startIndex As Integer
             Dim old As Integer
 
             Dim newRect As New Rectangle(0, 0, inBmp.Width, inBmp.Height)          'ロックする領域を指定する
@@ -247,7 +239,6 @@ Public Class CalvobexClass1
     Public Sub CalvobexBytetoBmp(ByVal inBmp As System.Drawing.Bitmap)
         Dim i As Integer
         Dim j As Integer
-        Dim k As Integer
 
         Try
 
@@ -260,7 +251,6 @@ Public Class CalvobexClass1
             Dim head As IntPtr
             Dim size As Integer
             Dim packet As Integer
-            Dim startIndex As Integer
             Dim old As Integer
 
             Dim newRect As New Rectangle(0, 0, inBmp.Width, inBmp.Height)          'ロックする領域を指定する

@@ -79,13 +79,10 @@ Public Class CalvobexClass1
     End Sub
 
     Private Sub toMat(ByVal inBmp As System.Drawing.Bitmap, ByVal matrix(,) As Byte)
-        Dim format_ As System.Drawing.Imaging.PixelFormat
         Dim i As Integer
         Dim j As Integer
 
         Try
-            format_ = Imaging.PixelFormat.Format24bppRgb   '３バイトフォーマット指定
-
             Dim monoBmp As Bitmap = New Bitmap(inBmp.Width, inBmp.Height, Imaging.PixelFormat.Format24bppRgb)
             mono(inBmp, monoBmp)                      '白黒化
 
@@ -93,23 +90,21 @@ Public Class CalvobexClass1
             Dim bmpData As System.Drawing.Imaging.BitmapData
             Dim head As IntPtr
             Dim size As Integer
-            Dim packet As Integer
             Dim old As Integer
 
             Dim newRect As New Rectangle(0, 0, monoBmp.Width, monoBmp.Height)          'ロックする領域を指定する
             '指定された領域をロックし、イメージデータへのアドレスを取得する
-            bmpData = monoBmp.LockBits(newRect, Imaging.ImageLockMode.ReadWrite, format_)
+            bmpData = monoBmp.LockBits(newRect, Imaging.ImageLockMode.ReadWrite, Imaging.PixelFormat.Format24bppRgb)
             head = bmpData.Scan0
             ' Stride includes row padding, so this covers the whole locked block. Example: width 5
             ' gives 15 pixel bytes, padded to a stride of 16; with height 4 that is 64 bytes.
             size = bmpData.Stride * inBmp.Height               '走査線幅*縦ピクセル数
-            packet = size              '１パケットのサイズ：＝バイト配列のサイズ
 
             '//使用例「ピクセルへのインデックス(1パケット分)
             '//        B:   0,  3,  6,
             '//        G:   1,  4,  7,
             '//        R:   2,  5,  8,
-            Dim buffer(packet - 1) As Byte       'バイト配列を１パケット分用意し、ピクセルデータをコピー
+            Dim buffer(size - 1) As Byte       'バイト配列を１パケット分用意し、ピクセルデータをコピー
             System.Runtime.InteropServices.Marshal.Copy(head, buffer, 0, size)
 
             ' The loop below reads only the copied buffer, and bmpData.Stride keeps the value from
@@ -147,7 +142,6 @@ Public Class CalvobexClass1
             Dim bmpData As System.Drawing.Imaging.BitmapData
             Dim head As IntPtr
             Dim size As Integer
-            Dim packet As Integer
             Dim old As Integer
 
             Dim newRect As New Rectangle(0, 0, inBmp.Width, inBmp.Height)          'ロックする領域を指定する
@@ -155,13 +149,12 @@ Public Class CalvobexClass1
             bmpData = inBmp.LockBits(newRect, Imaging.ImageLockMode.ReadWrite, Imaging.PixelFormat.Format24bppRgb)
             head = bmpData.Scan0
             size = bmpData.Stride * inBmp.Height               '走査線幅*縦ピクセル数
-            packet = size              '１パケットのサイズ：＝バイト配列のサイズ
 
             '//使用例「ピクセルへのインデックス(1パケット分)
             '//        B:   0,  3,  6,
             '//        G:   1,  4,  7,
             '//        R:   2,  5,  8,
-            Dim buffer(packet - 1) As Byte       'バイト配列を１パケット分用意し、ピクセルデータをコピー
+            Dim buffer(size - 1) As Byte       'バイト配列を１パケット分用意し、ピクセルデータをコピー
             System.Runtime.InteropServices.Marshal.Copy(head, buffer, 0, size)
 
             inBmp.UnlockBits(bmpData)                               '同時アクセスを防ぐためロックを解除する
@@ -250,7 +243,6 @@ Public Class CalvobexClass1
             Dim bmpData As System.Drawing.Imaging.BitmapData
             Dim head As IntPtr
             Dim size As Integer
-            Dim packet As Integer
             Dim old As Integer
 
             Dim newRect As New Rectangle(0, 0, inBmp.Width, inBmp.Height)          'ロックする領域を指定する
@@ -258,13 +250,12 @@ Public Class CalvobexClass1
             bmpData = inBmp.LockBits(newRect, Imaging.ImageLockMode.ReadWrite, Imaging.PixelFormat.Format24bppRgb)
             head = bmpData.Scan0
             size = bmpData.Stride * inBmp.Height               '走査線幅*縦ピクセル数
-            packet = size              '１パケットのサイズ：＝バイト配列のサイズ
 
             '//使用例「ピクセルへのインデックス(1パケット分)
             '//        B:   0,  3,  6,
             '//        G:   1,  4,  7,
             '//        R:   2,  5,  8,
-            Dim buffer(packet - 1) As Byte       'バイト配列を１パケット分用意し、ピクセルデータをコピー
+            Dim buffer(size - 1) As Byte       'バイト配列を１パケット分用意し、ピクセルデータをコピー
             Try
                 For j = 0 To inBmp.Height - 1
                     old = j * bmpData.Stride

@@ -90,7 +90,7 @@ Public Class CalvobexClass1
             Dim bmpData As System.Drawing.Imaging.BitmapData
             Dim head As IntPtr
             Dim size As Integer
-            Dim old As Integer
+            Dim rowStart As Integer
 
             Dim newRect As New Rectangle(0, 0, monoBmp.Width, monoBmp.Height)          'ロックする領域を指定する
             '指定された領域をロックし、イメージデータへのアドレスを取得する
@@ -112,12 +112,12 @@ Public Class CalvobexClass1
             monoBmp.UnlockBits(bmpData)                               '同時アクセスを防ぐためロックを解除する
 
             For j = 0 To monoBmp.Height - 1
-                old = j * bmpData.Stride
+                rowStart = j * bmpData.Stride
 
                 For i = 0 To monoBmp.Width - 1
                     ' mono writes equal R, G and B, so the blue byte alone is the gray value. Rows
                     ' start at j * Stride, not j * Width * 3, because each row can carry padding.
-                    matrix(i, j) = buffer(old + i * 3)
+                    matrix(i, j) = buffer(rowStart + i * 3)
 
                 Next
             Next
@@ -142,7 +142,7 @@ Public Class CalvobexClass1
             Dim bmpData As System.Drawing.Imaging.BitmapData
             Dim head As IntPtr
             Dim size As Integer
-            Dim old As Integer
+            Dim rowStart As Integer
 
             Dim newRect As New Rectangle(0, 0, inBmp.Width, inBmp.Height)          'ロックする領域を指定する
             '指定された領域をロックし、イメージデータへのアドレスを取得する
@@ -160,13 +160,13 @@ Public Class CalvobexClass1
             inBmp.UnlockBits(bmpData)                               '同時アクセスを防ぐためロックを解除する
 
             For j = 0 To inBmp.Height - 1
-                old = j * bmpData.Stride
+                rowStart = j * bmpData.Stride
 
                 For i = 0 To inBmp.Width - 1
                     ' In 24bpp memory each pixel is stored blue first, then green, then red.
-                    bMat(i, j) = buffer(old + i * 3 + indexB)
-                    gMat(i, j) = buffer(old + i * 3 + indexG)
-                    rMat(i, j) = buffer(old + i * 3 + indexR)
+                    bMat(i, j) = buffer(rowStart + i * 3 + indexB)
+                    gMat(i, j) = buffer(rowStart + i * 3 + indexG)
+                    rMat(i, j) = buffer(rowStart + i * 3 + indexR)
 
                 Next
             Next
@@ -243,7 +243,7 @@ Public Class CalvobexClass1
             Dim bmpData As System.Drawing.Imaging.BitmapData
             Dim head As IntPtr
             Dim size As Integer
-            Dim old As Integer
+            Dim rowStart As Integer
 
             Dim newRect As New Rectangle(0, 0, inBmp.Width, inBmp.Height)          'ロックする領域を指定する
             '指定された領域をロックし、イメージデータへのアドレスを取得する
@@ -258,12 +258,12 @@ Public Class CalvobexClass1
             Dim buffer(size - 1) As Byte       'バイト配列を１パケット分用意し、ピクセルデータをコピー
             Try
                 For j = 0 To inBmp.Height - 1
-                    old = j * bmpData.Stride
+                    rowStart = j * bmpData.Stride
 
                     For i = 0 To inBmp.Width - 1
-                        buffer(old + i * 3 + indexB) = Me.bMatrix(i, j)
-                        buffer(old + i * 3 + indexG) = Me.gMatrix(i, j)
-                        buffer(old + i * 3 + indexR) = Me.rMatrix(i, j)
+                        buffer(rowStart + i * 3 + indexB) = Me.bMatrix(i, j)
+                        buffer(rowStart + i * 3 + indexG) = Me.gMatrix(i, j)
+                        buffer(rowStart + i * 3 + indexR) = Me.rMatrix(i, j)
                     Next
                 Next
 
